@@ -80,8 +80,6 @@ Module Helpers
                     End Try
                     For Each oForm As Form In aForms
                         Dim sAnswer As String = If(oTitles.Count < aAnswers.Length, aAnswers(oTitles.Count), "")
-                        oAnswered.Add(oForm)
-                        oTitles.Add(oForm.Text)
                         Try
                             oForm.Invoke(Sub()
                                              For Each oBox As TextBox In oForm.Controls.OfType(Of TextBox)()
@@ -89,7 +87,10 @@ Module Helpers
                                              Next
                                              CType(oForm.AcceptButton, Button).PerformClick()
                                          End Sub)
+                            oAnswered.Add(oForm)
+                            oTitles.Add(oForm.Text)
                         Catch ex As Exception
+                            ' Not ready yet: tried again at the next look.
                         End Try
                     Next
                 End While

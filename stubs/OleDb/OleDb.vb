@@ -38,7 +38,7 @@ Namespace Global.System.Data.OleDb
             Dim oBuilder As New Common.DbConnectionStringBuilder()
             oBuilder.ConnectionString = connectionString
             If oBuilder.ContainsKey("Data Source") Then
-                m_sDataSource = CStr(oBuilder("Data Source")).Replace("\", "/")
+                m_sDataSource = CStr(oBuilder("Data Source"))
             End If
         End Sub
 
@@ -54,16 +54,11 @@ Namespace Global.System.Data.OleDb
             If Not File.Exists(m_sDataSource) Then
                 Throw New OleDbException("Could not find file '" & m_sDataSource & "'.", Nothing)
             End If
-            Sqlite = New SqliteConnection("Data Source=" & m_sDataSource)
             Try
-                OleDbException.Run(Function()
-                                       Sqlite.Open()
-                                       ' SQLite reads the file's header at the first statement; Jet, at Open.
-                                       Return New SqliteCommand("SELECT count(*) FROM sqlite_master", Sqlite).ExecuteScalar()
-                                   End Function)
-            Catch ex As OleDbException
-                Close()
-                Throw
+                Sqlite = New SqliteConnection("Data Source=" & m_sDataSource)
+                Sqlite.Open()
+            Catch ex As SqliteException
+                Throw New OleDbException(ex.Message, ex)
             End Try
         End Sub
 

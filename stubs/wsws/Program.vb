@@ -1,11 +1,10 @@
 ' Stand-in for the wsws SOAP web service that WebStatus calls through galrenor.wsws (SOAP 1.1,
 ' document/literal wrapped, namespace http://tempuri.org/wsws/wsws). It serves
-' http://localhost:4459/wsws.asmx with HttpListener and answers from wsws.xml beside it (or the
-' file named second on the command line): GetToken gives a listed code's ID, else 0;
-' GetVersionContainer gives the queries listed for a version, or nothing for an unlisted code;
-' Synchronize checks the code and each result's hash, then stores each result as
+' http://localhost:4459/wsws.asmx with HttpListener and answers from wsws.xml beside it:
+' GetToken gives a listed code's ID, else 0; GetVersionContainer gives the queries listed for
+' a version, or nothing for an unlisted code; Synchronize checks the code and each result's hash, then stores each result as
 ' <EntityName>.xml and <EntityName>.xsd in the folder named first on the command line.
-' Usage: mono wsws.exe <upload folder> [data file]
+' Usage: mono wsws.exe <upload folder>
 Imports System.IO
 Imports System.Net
 Imports System.Security
@@ -24,11 +23,7 @@ Module Program
     Sub Main(ByVal args() As String)
         m_sUploadFolder = args(0)
         Directory.CreateDirectory(m_sUploadFolder)
-        If args.Length > 1 Then
-            m_oData.Load(args(1))
-        Else
-            m_oData.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "wsws.xml"))
-        End If
+        m_oData.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "wsws.xml"))
         m_oNs = New XmlNamespaceManager(New NameTable)
         m_oNs.AddNamespace("s", SOAP_NS)
         m_oNs.AddNamespace("w", WSWS_NS)

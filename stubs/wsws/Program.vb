@@ -2,8 +2,8 @@
 ' document/literal wrapped, namespace http://tempuri.org/wsws/wsws). It serves
 ' http://localhost:4459/wsws.asmx with HttpListener and answers from wsws.xml beside it:
 ' GetToken gives a listed code's ID, else 0; GetVersionContainer gives the queries listed for
-' a version, or nothing for an unlisted code; Synchronize checks the code and each result's hash, then stores each result as
-' <EntityName>.xml and <EntityName>.xsd in the folder named first on the command line.
+' a version, or nothing for an unlisted code; Synchronize checks the code and each result's
+' hash, then stores each result as <EntityName>.xml and .xsd in the folder on the command line.
 ' Usage: mono wsws.exe <upload folder>
 Imports System.IO
 Imports System.Net

@@ -52,12 +52,12 @@ Public Class InstallerTests
     Public Sub ServiceSearchTakesAFolderWithDetailerMdb()
         Dim sGood As String = NewFolder()
         MakeCreditFile(Path.Combine(sGood, "Detailer.mdb"))
-        Dim sFolder As String = Nothing
-        Assert.Single(WithDialogs(Sub() sFolder = Utils.GetInstallDir(), sGood))
-        Assert.Equal(sGood, sFolder)
+        Dim sDataFile As String = Nothing
+        Assert.Single(WithDialogs(Sub() sDataFile = Utils.GetInstallDir(), sGood))
+        Assert.Equal(sGood & "\Detailer.mdb", sDataFile)
 
-        Assert.Equal(2, WithDialogs(Sub() sFolder = Utils.GetInstallDir(), NewFolder()).Count)
-        Assert.Equal("", sFolder)
+        Assert.Equal(2, WithDialogs(Sub() sDataFile = Utils.GetInstallDir(), NewFolder()).Count)
+        Assert.Equal("", sDataFile)
     End Sub
 
 End Class

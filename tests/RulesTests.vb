@@ -19,6 +19,8 @@ Public Class RulesTests
         Assert.Equal({"0800", "1230"}, UpdateTimes("0800,1230,1700", 2))
         Assert.Equal({"0930"}, UpdateTimes("0930", 0))
         Assert.Equal({"0000"}, UpdateTimes("", 5))
+        Assert.Equal({"0800", "1230"}, UpdateTimes("800, 1230", 5))
+        Assert.Equal({"0930"}, UpdateTimes(" 930", 0))
     End Sub
 
     <Fact>
@@ -27,7 +29,7 @@ Public Class RulesTests
             Utils.SetDebugMode(sValue)
             Assert.True(Utils.GetDebugMode(), sValue)
         Next
-        For Each sValue As String In {"No", "0", "false"}
+        For Each sValue As String In {"No", "0", "false", ""}
             Utils.SetDebugMode(sValue)
             Assert.False(Utils.GetDebugMode(), sValue)
         Next

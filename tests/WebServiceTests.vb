@@ -21,9 +21,13 @@ Public Class WebServiceTests
         Assert.Equal(0, Utils.AuthCodeVerified("NOT-A-CODE"))
     End Sub
 
-    Private Sub Upload(ByVal sAuthCode As String)
-        Dim sData As String = MakeCreditFile(Path.Combine(NewFolder(), "Detailer.mdb"))
-        File.WriteAllText(Path.Combine(HomeDir(), "ws.xml"), "<config><AuthCode>" & sAuthCode & "</AuthCode><DataFile>" & sData & "</DataFile></config>")
+    ''' <summary>
+    ''' Uploads the data file named in a ws.xml written by hand, with line breaks around its values.
+    ''' </summary>
+    Private Sub Upload(ByVal sAuthCode As String, Optional ByVal sData As String = Nothing)
+        If sData Is Nothing Then sData = MakeCreditFile(Path.Combine(NewFolder(), "Detailer.mdb"))
+        Dim n As String = Environment.NewLine
+        File.WriteAllText(Path.Combine(HomeDir(), "ws.xml"), "<config><AuthCode>" & n & sAuthCode & n & "</AuthCode><DataFile>" & n & sData & n & "</DataFile></config>")
         m_oServer.ClearUploads()
         Utils.ReadSettings()
         Utils.SendDataToServer()
@@ -36,7 +40,27 @@ Public Class WebServiceTests
         Dim sCustomers As String = File.ReadAllText(Path.Combine(m_oServer.UploadFolder, "Customers.xml"))
         Assert.Contains("<Name>Ann Lee</Name>", sCustomers)
         Assert.Contains("<Name>Bo Kim</Name>", sCustomers)
-        Assert.Contains("<VersionID>3.05</VersionID>", File.ReadAllText(Path.Combine(m_oServer.UploadFolder, "Settings.xml")))
+        Dim sSettings As String = File.ReadAllText(Path.Combine(m_oServer.UploadFolder, "Settings.xml"))
+        Assert.Contains("<VersionID>3.05</VersionID>", sSettings)
+        Assert.DoesNotContain("Ann Lee", sSettings)
+
+        ' A query that fails is left out; the others are still sent.
+        Upload(TEST_CODE, MakeDataFile(Path.Combine(NewFolder(), "Detailer.mdb"), "CREATE TABLE tblSettings (ID INTEGER, VersionID TEXT); INSERT INTO tblSettings VALUES (1, '3.05')"))
+        Assert.Equal({"Settings.xml", "Settings.xsd"}, m_oServer.Uploads())
+    End Sub
+
+    <Fact>
+    Public Sub UploadWithoutADataFileTagTakesTheFileInTheFolderTheUserGives()
+        Dim sDir As String = NewFolder()
+        MakeCreditFile(Path.Combine(sDir, "Detailer.mdb"))
+        For Each sField As String In {"m_sDataFilePath", "m_sConnectionString"}
+            GetType(Utils).GetField(sField, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, "")
+        Next
+        File.WriteAllText(Path.Combine(HomeDir(), "ws.xml"), "<config><AuthCode>" & TEST_CODE & "</AuthCode></config>")
+        m_oServer.ClearUploads()
+        Assert.Single(WithDialogs(Sub() Utils.ReadSettings(), sDir))
+        Utils.SendDataToServer()
+        Assert.Equal({"Customers.xml", "Customers.xsd", "Settings.xml", "Settings.xsd"}, m_oServer.Uploads())
     End Sub
 
     <Fact>

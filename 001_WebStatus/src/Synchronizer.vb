@@ -204,12 +204,13 @@ Public Class Synchronizer
 
                         Dim queryItem As QueryContainer = versionInfo.Queries(i)
 
+                        resultSet.Tables.Clear()
                         adapter.Fill(resultSet, queryItem.EntityName)
 
                         queryResult = New ClientQueryResult
                         queryResult.EntityName = queryItem.EntityName
                         queryResult.ClientKeyField = queryItem.ClientKeyField
-                        queryResult.ClientData = resultSet.GetXml.Replace("\n", " ").Replace("\r", "")
+                        queryResult.ClientData = resultSet.GetXml.Replace(vbLf, " ").Replace(vbCr, "")
                         queryResult.Schema = resultSet.GetXmlSchema
                         queryResult.Hash = GenerateHash(resultContainer.AuthCode, queryResult)
 
@@ -229,6 +230,7 @@ Public Class Synchronizer
                         End If
                     End Try
                 Next
+                resultContainer.ClientData = Array.FindAll(resultContainer.ClientData, Function(r) r IsNot Nothing)
 
                 resultSet.Dispose()
                 adapter.Dispose()

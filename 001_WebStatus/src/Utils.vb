@@ -125,8 +125,9 @@ Module Utils
             DebugNote("in AuthCodeVerified() with empty authcode.")
         End If
 
-        ' The result is the module field, not a local, so an empty code or a caught exception
-        ' returns whatever ID an earlier call stored, or zero if none ever did.
+        ' Zero unless this call verified the code, so an empty code or a caught exception never
+        ' returns an ID that an earlier call stored.
+        If Not bVerified Then Return 0
         Return m_nAuthCodeID
 
     End Function
@@ -136,13 +137,12 @@ Module Utils
     ''' Send the local data to the web service
     ''' </summary>
     Public Sub SendDataToServer()
-        ' m_sConnectionString is empty unless the config file held a datafile tag.
         Dim oSync As New Synchronizer(AuthCode, m_sConnectionString)
         Try
             oSync.Connect(My.Settings.wswsURL)
             oSync.Synchronize()
         Catch ex As Exception
-            LogMessage(AppName, "Error during synchronization")
+            LogMessage(AppName, "Error during synchronization: " & ex.ToString())
         Finally
             ' Disconnect runs whether or not Connect succeeded.
             oSync.Disconnect()
@@ -182,10 +182,10 @@ Module Utils
 
         If InStr(m_sUpdateTimes, ",") = 0 Then
             DebugNote("in GetUpdateTimes() and there are no commas.")
-            ' Each entry is cut to its first four characters, so it must be at least four long
-            ' or Substring throws. Example: "0800,1230,1700" with 2 allowed per day adds
-            ' "0800" and "1230".
-            m_alUpdateTimes.Add(m_sUpdateTimes.Substring(0, 4))
+            ' Each entry is trimmed, padded to four digits ("930" is "0930") and cut to its first
+            ' four characters. Example: "0800, 1230,1700" with 2 allowed per day adds "0800" and
+            ' "1230".
+            m_alUpdateTimes.Add(m_sUpdateTimes.Trim.PadLeft(4, "0"c).Substring(0, 4))
         Else
             Dim aTimes() As String
             Dim i As Integer
@@ -194,6 +194,7 @@ Module Utils
                 ' The per-day limit applies only to comma lists; a single time is always
                 ' added.
                 If i >= nUpdatesAllowedPerDay Then Exit For
+                aTimes(i) = aTimes(i).Trim.PadLeft(4, "0"c)
                 DebugNote("in GetUpdateTimes(). Adding time: " & aTimes(i).Substring(0, 4) & ".")
                 m_alUpdateTimes.Add(aTimes(i).Substring(0, 4))
             Next
@@ -217,8 +218,8 @@ Module Utils
     Private Function IsFlagSet(ByVal sValue As String) As Boolean
         Static acTrueFlags() As Char = {"Y"c, "y"c, "T"c, "t"c, "1"c, "2"c, "3"c, "4"c}
         ' Only the first character counts: "Yes", "true" and "1" set the flag, while "No" and
-        ' "0" do not. An empty value throws from Substring.
-        Return Not (sValue.Substring(0, 1).IndexOfAny(acTrueFlags) = -1)
+        ' "0" do not, nor does an empty value.
+        Return Not (Left(sValue, 1).IndexOfAny(acTrueFlags) = -1)
     End Function
 
     Public Function GetDebugMode() As Boolean
@@ -330,28 +331,26 @@ Module Utils
         Dim sMDBlocation As String = ""
         ' Search order is the fixed default folder, then the install folder from the registry,
         ' then a folder typed by the user. A data file counts only if it has a tblSettings
-        ' table. An empty result means nothing was accepted.
+        ' table. The result is the accepted data file; an empty result means none was.
         If File.Exists("C:\ZalreVo\Detailer.mdb") Then
             ' JetTableExistIn throws wsException when a database cannot be opened, so such a
             ' failure leaves this function instead of reaching a message box.
             If JetTableExistIn("tblSettings", "C:\ZalreVo\Detailer.mdb") Then
-                ' Only this branch returns the folder with a trailing backslash; the others
-                ' return it without one.
-                sMDBlocation = "C:\ZalreVo\"
+                sMDBlocation = "C:\ZalreVo\Detailer.mdb"
             Else
                 If File.Exists("C:\ZalreVo\Data.ini") Then
                     sDataLocation = GetDataIniDataFileLocation("C:\ZalreVo\Data.ini")
                     If File.Exists(sDataLocation) Then
                         If JetTableExistIn("tblSettings", sDataLocation) Then
-                            sMDBlocation = GetFolderFromFileName(sDataLocation)
+                            sMDBlocation = sDataLocation
                         Else
                             ' problem
                             Dim sFile2Location As String = InputBox("Enter File2 file location:", "Specify Location of Data File", "")
                             If sFile2Location <> "" Then
                                 ' In these prompts the user's folder is checked for
                                 ' Backend.dat, not Detailer.mdb.
-                                If JetTableExistIn("tblSettings", sFile2Location & "\Backend.dat") Then
-                                    sMDBlocation = sFile2Location
+                                If File.Exists(sFile2Location & "\Backend.dat") AndAlso JetTableExistIn("tblSettings", sFile2Location & "\Backend.dat") Then
+                                    sMDBlocation = sFile2Location & "\Backend.dat"
                                 Else
                                     MsgBox(sErrorMessage)
                                 End If
@@ -360,8 +359,8 @@ Module Utils
                     Else
                         Dim sFile2Location As String = InputBox("Enter File2 file location:", "<title>", "")
                         If sFile2Location <> "" Then
-                            If JetTableExistIn("tblSettings", sFile2Location & "\Backend.dat") Then
-                                sMDBlocation = sFile2Location
+                            If File.Exists(sFile2Location & "\Backend.dat") AndAlso JetTableExistIn("tblSettings", sFile2Location & "\Backend.dat") Then
+                                sMDBlocation = sFile2Location & "\Backend.dat"
                             Else
                                 MsgBox(sErrorMessage)
                             End If
@@ -379,19 +378,19 @@ Module Utils
             If sFileLocation <> "" Then
                 If File.Exists(sFileLocation & "\Detailer.mdb") Then
                     If JetTableExistIn("tblSettings", sFileLocation & "\Detailer.mdb") Then
-                        sMDBlocation = sFileLocation
+                        sMDBlocation = sFileLocation & "\Detailer.mdb"
                     Else
                         If File.Exists(sFileLocation & "\Data.ini") Then
                             sDataLocation = GetDataIniDataFileLocation(sFileLocation & "\Data.ini")
                             If File.Exists(sDataLocation) Then
                                 If JetTableExistIn("tblSettings", sDataLocation) Then
-                                    sMDBlocation = GetFolderFromFileName(sDataLocation)
+                                    sMDBlocation = sDataLocation
                                 Else
                                     ' problem
                                     Dim sFile2Location As String = InputBox("Enter File2 file location:", "<title>", "")
                                     If sFile2Location <> "" Then
-                                        If JetTableExistIn("tblSettings", sFile2Location & "\Backend.dat") Then
-                                            sMDBlocation = sFile2Location
+                                        If File.Exists(sFile2Location & "\Backend.dat") AndAlso JetTableExistIn("tblSettings", sFile2Location & "\Backend.dat") Then
+                                            sMDBlocation = sFile2Location & "\Backend.dat"
                                         Else
                                             MsgBox(sErrorMessage)
                                         End If
@@ -400,8 +399,8 @@ Module Utils
                             Else
                                 Dim sFile2Location As String = InputBox("Enter File2 file location:", "<title>", "")
                                 If sFile2Location <> "" Then
-                                    If JetTableExistIn("tblSettings", sFile2Location & "\Backend.dat") Then
-                                        sMDBlocation = sFile2Location
+                                    If File.Exists(sFile2Location & "\Backend.dat") AndAlso JetTableExistIn("tblSettings", sFile2Location & "\Backend.dat") Then
+                                        sMDBlocation = sFile2Location & "\Backend.dat"
                                     Else
                                         MsgBox(sErrorMessage)
                                     End If
@@ -419,13 +418,13 @@ Module Utils
                 If sFile2Location <> "" Then
                     If File.Exists(sFile2Location & "\Detailer.mdb") Then
                         If JetTableExistIn("tblSettings", sFile2Location & "\Detailer.mdb") Then
-                            sMDBlocation = sFile2Location
+                            sMDBlocation = sFile2Location & "\Detailer.mdb"
                         Else
                             If File.Exists(sFile2Location & "\Data.ini") Then
                                 sDataLocation = GetDataIniDataFileLocation(sFile2Location & "\Data.ini")
                                 If File.Exists(sDataLocation) Then
                                     If JetTableExistIn("tblSettings", sDataLocation) Then
-                                        sMDBlocation = GetFolderFromFileName(sDataLocation)
+                                        sMDBlocation = sDataLocation
                                     Else
                                         MsgBox(sErrorMessage)
                                     End If
@@ -584,10 +583,10 @@ Module Utils
                         ' check against a list of tags we want to trap for during config file reading
                         Select Case config.Name.ToLower
                             Case Is = "authcode"
-                                m_sAuthCode = config.ReadString.Replace("\r\n", "")
+                                m_sAuthCode = config.ReadString.Replace(Environment.NewLine, "")
 
                             Case Is = "datafile"
-                                m_sDataFilePath = config.ReadString.Replace("\r\n", "")
+                                m_sDataFilePath = config.ReadString.Replace(Environment.NewLine, "")
                                 m_sConnectionString = "PROVIDER=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Password=;Data Source=" & _
                                     m_sDataFilePath & ";"
 
@@ -596,17 +595,17 @@ Module Utils
                                     ' Values above 60 are capped, so 90 becomes 60. A
                                     ' non-numeric value falls back to 15. Smaller values, zero
                                     ' included, are kept as read.
-                                    m_nSyncPeriodInSeconds = CLng(config.ReadString.Replace("\r\n", ""))
+                                    m_nSyncPeriodInSeconds = CLng(config.ReadString.Replace(Environment.NewLine, ""))
                                     If m_nSyncPeriodInSeconds > 60 Then m_nSyncPeriodInSeconds = 60
                                 Catch ex As Exception
                                     m_nSyncPeriodInSeconds = 15
                                 End Try
 
                             Case Is = "updatetimes"
-                                SetUpdateTimes(config.ReadString.Replace("\r\n", ""))
+                                SetUpdateTimes(config.ReadString.Replace(Environment.NewLine, ""))
 
                             Case Is = "debug"
-                                SetDebugMode(config.ReadString.Replace("\r\n", ""))
+                                SetDebugMode(config.ReadString.Replace(Environment.NewLine, ""))
 
                         End Select
                     End If
@@ -617,11 +616,11 @@ Module Utils
                 Utils.LogMessage(AppName, "ReadSettings() error: " & objError.ToString)
             Finally
                 config.Close()
-                ' This runs even after an IO or XML error. GetInstallDir returns a folder, not
-                ' a file, and can show input and message boxes. The connection string is built
-                ' only from a datafile tag, so this path leaves it unset.
+                ' This runs even after an IO or XML error. GetInstallDir can show input and
+                ' message boxes.
                 If m_sDataFilePath = "" Then
                     m_sDataFilePath = GetInstallDir()
+                    m_sConnectionString = PROVIDER_CONN_STRING & "Data Source=" & m_sDataFilePath & ";"
                 End If
             End Try
         Else
@@ -689,6 +688,7 @@ Module Utils
                 ' A missing value returns the "" default; a non-string value is converted by
                 ' CStr.
                 value = CStr(RegKey.GetValue(ValueName, "")) ' Cast Object to String
+                RegKey.Close()
             End If
 
         Catch ex As System.IO.IOException

@@ -193,7 +193,11 @@ Imports System.Data.OleDb
             End If
 
         Catch ex As IO.IOException
-            'Do nothing...
+            ' A half-written config would be kept by the next install, so it is removed and the
+            ' install fails.
+            If swWS IsNot Nothing Then swWS.Close()
+            If bFileCreated Then File.Delete(sFile & "\" & CONFIG_FILE)
+            Throw
         Finally
             If bFileCreated = True Then
                 swWS.Close()
@@ -322,7 +326,7 @@ Imports System.Data.OleDb
         If System.IO.File.Exists("C:\ZalreVo\Path.ini") Then
             sInstallDir = GetDataIniDataFileLocation("C:\ZalreVo\Path.ini")
 
-            fiop.AddPathList(FileIOPermissionAccess.Read Or FileIOPermissionAccess.PathDiscovery, sInstallDir)
+            If sInstallDir <> "" Then fiop.AddPathList(FileIOPermissionAccess.Read Or FileIOPermissionAccess.PathDiscovery, sInstallDir)
             If File.Exists(sInstallDir) Then
                 If JetTableExistIn("tblSettings", sInstallDir) Then
                     sdr = sInstallDir
@@ -364,7 +368,7 @@ Imports System.Data.OleDb
                 If File.Exists(sFullPath & "\Path.ini") Then
                     sDatapath = GetDataIniDataFileLocation(sFullPath & "\Path.ini")
 
-                    fiop.AddPathList(FileIOPermissionAccess.Read Or FileIOPermissionAccess.PathDiscovery, sDatapath)
+                    If sDatapath <> "" Then fiop.AddPathList(FileIOPermissionAccess.Read Or FileIOPermissionAccess.PathDiscovery, sDatapath)
                     If File.Exists(sDatapath) Then
                         If JetTableExistIn("tblSettings", sDatapath) Then
                             sdr = sDatapath
@@ -414,12 +418,12 @@ Imports System.Data.OleDb
                         Else
                             MsgBox(sFacErrorMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 8")
                         End If
-                    Else
+                    ElseIf Not IO.Directory.Exists(sUserInput) Then
                         MsgBox(sDataFileErrMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 9")
                     End If
-                    ' Reached only when no exception was thrown above. The directory branch below
-                    ' therefore runs only when the first attempt threw before this line.
-                    bHandled = True
+                    ' A folder is left to the directory branch below, as is any input that threw
+                    ' before this line.
+                    bHandled = Not IO.Directory.Exists(sUserInput)
 
                 Catch ex As IO.IOException
                 Catch ex As Exception
@@ -512,6 +516,7 @@ Imports System.Data.OleDb
                 ' CStr converts non-string registry values, for example a DWORD becomes its
                 ' decimal text.
                 sValue = CStr(RSK.GetValue(ValueName, ""))
+                RSK.Close()
             End If
         Catch exIO As IO.IOException
             ErrInfo = exIO.Message

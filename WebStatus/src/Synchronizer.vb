@@ -45,7 +45,7 @@ Public Class Synchronizer
 
             _wsService.Timeout = 5 * 1000 * 60
         Catch ex As Exception
-            LogMessage("CD WebStatus v2.0.2", "Unexpected error in SendDataToServer: " & ex.ToString)
+            LogMessage(AppName, "Unexpected error in SendDataToServer: " & ex.ToString)
             If _rethrowExceptions Then
                 Throw ex
             End If
@@ -77,7 +77,7 @@ Public Class Synchronizer
                     versionInfo = GetQueries(cdVersion)
 
                     If versionInfo Is Nothing Then
-                        LogMessage("CD WebStatus v2.0.2", "Unable to retrieve queries: the remote server didn't return any data")
+                        LogMessage(AppName, "Unable to retrieve queries: the remote server didn't return any data")
 
                         Exit Sub
                     End If
@@ -103,7 +103,7 @@ Public Class Synchronizer
                     Me.SendResults(resultContainer)
                     DebugNote("Synchronization completed successfully")
                 Catch ex As Exception
-                    LogMessage("CD WebStatus v2.0.2", "Unexpected error in Synchronize: " & ex.ToString)
+                    LogMessage(AppName, "Unexpected error in Synchronize: " & ex.ToString)
                     If _rethrowExceptions Then
                         Throw ex
                     End If
@@ -140,7 +140,7 @@ Public Class Synchronizer
     Private Function OpenDbConnection() As Boolean
 
         Dim result As Boolean = False
-        LogMessage("CD WebStatus v2.0.2", "Opening db connection")
+        LogMessage(AppName, "Opening db connection")
         Try
             _dbLocal = New OleDbConnection(_connectionString)
             _dbLocal.Open()
@@ -148,12 +148,12 @@ Public Class Synchronizer
             result = True
 
         Catch ex1 As OleDbException
-            LogMessage("CD WebStatus v2.0.2", "OleDb exception in GetLocalData() error: " & ex1.Message)
+            LogMessage(AppName, "OleDb exception in GetLocalData() error: " & ex1.Message)
             If _rethrowExceptions Then
                 Throw ex1
             End If
         Catch ex2 As Exception
-            LogMessage("CD WebStatus v2.0.2", "general exception in GetLocalData() error: " & ex2.ToString)
+            LogMessage(AppName, "general exception in GetLocalData() error: " & ex2.ToString)
             If _rethrowExceptions Then
                 Throw ex2
             End If
@@ -218,13 +218,13 @@ Public Class Synchronizer
 
                     Catch ex1 As OleDbException
                         userid = ""
-                        LogMessage("CD WebStatus v2.0.2", "OleDb error in GetLocalData() error: " & ex1.ToString)
+                        LogMessage(AppName, "OleDb error in GetLocalData() error: " & ex1.ToString)
                         If _rethrowExceptions Then
                             Throw ex1
                         End If
                     Catch ex2 As Exception
                         userid = ""
-                        LogMessage("CD WebStatus v2.0.2", "general exception in GetLocalData() error: " & ex2.ToString)
+                        LogMessage(AppName, "general exception in GetLocalData() error: " & ex2.ToString)
                         If _rethrowExceptions Then
                             Throw ex2
                         End If

@@ -124,8 +124,8 @@ Public Class wsService
 
         If (bInvalid) Then
             Utils.AuthCodeID = -1
-            Utils.LogMessage("CD WebStatus v2.0.2", "Invalid AuthCode - while starting service.")
-            Utils.LogMessage("CD WebStatus v2.0.2", String.Format("AuthCode: '{0}'", sAuthCode))
+            Utils.LogMessage(Utils.AppName, "Invalid AuthCode - while starting service.")
+            Utils.LogMessage(Utils.AppName, String.Format("AuthCode: '{0}'", sAuthCode))
             ' The loop below never runs in this case, so m_alUpdateTimes stays Nothing and is
             ' never read.
             m_bTimeToExit = True ' No sense in doing anything else, the server will reject all our calls 
@@ -156,7 +156,7 @@ Public Class wsService
                 ' on the first pass.
                 If (IsTimeToPerformUpdate(sLastUpdatedTime) Or bFirstTime) Then
                     bFirstTime = False
-                    Utils.LogMessage("CD WebStatus v2.0.2", "Time to do an upload: " & sLastUpdatedTime)
+                    Utils.LogMessage(Utils.AppName, "Time to do an upload: " & sLastUpdatedTime)
                     ' Each upload gets a new thread and replaces the reference, so shutdown
                     ' only waits for the most recent one.
                     wsUpdateThread = New Thread(AddressOf Utils.SendDataToServer)

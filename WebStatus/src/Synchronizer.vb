@@ -14,7 +14,7 @@ Public Class Synchronizer
     Private _rethrowExceptions As Boolean
 
 
-    Public Property RetrowExceptions() As Boolean
+    Public Property RethrowExceptions() As Boolean
         Get
             Return _rethrowExceptions
         End Get
@@ -176,71 +176,58 @@ Public Class Synchronizer
 
     Private Function ExecuteQueries(ByVal versionInfo As VersionContainer) As ClientDataContainer
 
-        Dim result As Boolean
-        Dim userid As String = ""
         Dim resultContainer As New ClientDataContainer
         resultContainer.AuthCode = _authCode
 
-        If Not result Then
+        Dim command As New OleDbCommand
+        command.Connection = _dbLocal
+        Dim adapter As New OleDbDataAdapter
+        adapter.SelectCommand = command
+
+        Dim resultSet As New DataSet("DataSync")
+        resultSet.BeginInit()
+
+        ReDim resultContainer.ClientData(versionInfo.Queries.Length - 1)
+
+        For i As Integer = 0 To versionInfo.Queries.Length - 1
+
             Try
 
-                Dim command As New OleDbCommand
-                command.Connection = _dbLocal
-                Dim adapter As New OleDbDataAdapter
-                adapter.SelectCommand = command
+                Dim queryResult As ClientQueryResult
 
-                Dim resultSet As New DataSet("DataSync")
-                resultSet.BeginInit()
+                command.CommandText = versionInfo.Queries(i).Query
 
-                ReDim resultContainer.ClientData(versionInfo.Queries.Length - 1)
+                Dim queryItem As QueryContainer = versionInfo.Queries(i)
 
-                For i As Integer = 0 To versionInfo.Queries.Length - 1
+                resultSet.Tables.Clear()
+                adapter.Fill(resultSet, queryItem.EntityName)
 
-                    Try
+                queryResult = New ClientQueryResult
+                queryResult.EntityName = queryItem.EntityName
+                queryResult.ClientKeyField = queryItem.ClientKeyField
+                queryResult.ClientData = resultSet.GetXml.Replace(vbLf, " ").Replace(vbCr, "")
+                queryResult.Schema = resultSet.GetXmlSchema
+                queryResult.Hash = GenerateHash(resultContainer.AuthCode, queryResult)
 
-                        Dim queryResult As ClientQueryResult
+                resultContainer.ClientData(i) = queryResult
 
-                        command.CommandText = versionInfo.Queries(i).Query
-
-                        Dim queryItem As QueryContainer = versionInfo.Queries(i)
-
-                        resultSet.Tables.Clear()
-                        adapter.Fill(resultSet, queryItem.EntityName)
-
-                        queryResult = New ClientQueryResult
-                        queryResult.EntityName = queryItem.EntityName
-                        queryResult.ClientKeyField = queryItem.ClientKeyField
-                        queryResult.ClientData = resultSet.GetXml.Replace(vbLf, " ").Replace(vbCr, "")
-                        queryResult.Schema = resultSet.GetXmlSchema
-                        queryResult.Hash = GenerateHash(resultContainer.AuthCode, queryResult)
-
-                        resultContainer.ClientData(i) = queryResult
-
-                    Catch ex1 As OleDbException
-                        userid = ""
-                        LogMessage(AppName, "OleDb error in GetLocalData() error: " & ex1.ToString)
-                        If _rethrowExceptions Then
-                            Throw ex1
-                        End If
-                    Catch ex2 As Exception
-                        userid = ""
-                        LogMessage(AppName, "general exception in GetLocalData() error: " & ex2.ToString)
-                        If _rethrowExceptions Then
-                            Throw ex2
-                        End If
-                    End Try
-                Next
-                resultContainer.ClientData = Array.FindAll(resultContainer.ClientData, Function(r) r IsNot Nothing)
-
-                resultSet.Dispose()
-                adapter.Dispose()
-                command.Dispose()
-
-            Finally
-
+            Catch ex1 As OleDbException
+                LogMessage(AppName, "OleDb error in GetLocalData() error: " & ex1.ToString)
+                If _rethrowExceptions Then
+                    Throw ex1
+                End If
+            Catch ex2 As Exception
+                LogMessage(AppName, "general exception in GetLocalData() error: " & ex2.ToString)
+                If _rethrowExceptions Then
+                    Throw ex2
+                End If
             End Try
-        End If
+        Next
+        resultContainer.ClientData = Array.FindAll(resultContainer.ClientData, Function(r) r IsNot Nothing)
 
+        resultSet.Dispose()
+        adapter.Dispose()
+        command.Dispose()
 
         Return resultContainer
 

@@ -47,7 +47,7 @@ Module Utils
             ' Set only once the stream is open, so Finally closes nothing when the open
             ' failed.
             bContinue = True
-            Logger = New StreamWriter(CType(Stream, Stream))
+            Logger = New StreamWriter(Stream)
             Try
                 Logger.WriteLine("[" & DateTime.Now.ToShortDateString & " " & _
                                  DateTime.Now.ToLongTimeString & "] " & _
@@ -174,7 +174,7 @@ Module Utils
     ''' <summary>
     ''' Fill the list with the configured update times (HHmm), up to the number allowed per day
     ''' </summary>
-    Public Sub GetUpdateTimes(ByRef m_alUpdateTimes As ArrayList, ByVal nUpdatesAllowedPerDay As Integer)
+    Public Sub GetUpdateTimes(ByRef alUpdateTimes As ArrayList, ByVal nUpdatesAllowedPerDay As Integer)
         If m_sUpdateTimes = "" Then
             DebugNote("in GetUpdateTimes() with: " & m_sUpdateTimes & ". Setting to 0000")
             m_sUpdateTimes = "0000"
@@ -185,7 +185,7 @@ Module Utils
             ' Each entry is trimmed, padded to four digits ("930" is "0930") and cut to its first
             ' four characters. Example: "0800, 1230,1700" with 2 allowed per day adds "0800" and
             ' "1230".
-            m_alUpdateTimes.Add(m_sUpdateTimes.Trim.PadLeft(4, "0"c).Substring(0, 4))
+            alUpdateTimes.Add(m_sUpdateTimes.Trim.PadLeft(4, "0"c).Substring(0, 4))
         Else
             Dim aTimes() As String
             Dim i As Integer
@@ -196,7 +196,7 @@ Module Utils
                 If i >= nUpdatesAllowedPerDay Then Exit For
                 aTimes(i) = aTimes(i).Trim.PadLeft(4, "0"c)
                 DebugNote("in GetUpdateTimes(). Adding time: " & aTimes(i).Substring(0, 4) & ".")
-                m_alUpdateTimes.Add(aTimes(i).Substring(0, 4))
+                alUpdateTimes.Add(aTimes(i).Substring(0, 4))
             Next
         End If
     End Sub
@@ -284,7 +284,7 @@ Module Utils
             oDir = oFile.Directory
             sDir = oDir.FullName
         Catch ex As IOException
-            LogMessage(AppName, ex.Message.ToString)
+            LogMessage(AppName, ex.Message)
         Finally
             oFile = Nothing
             oDir = Nothing
@@ -503,14 +503,14 @@ Module Utils
     ''' <remarks>Note that credit prog must not bet running since JET will block.</remarks>
     Function JetTableExistIn(ByVal sTableName As String, ByVal sDatabaseName As String) As Boolean
 
-        Dim eConnStr As String
+        Dim sConnStr As String
 
-        eConnStr = "PROVIDER=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Password=;Data Source=" & sDatabaseName & ";"
+        sConnStr = PROVIDER_CONN_STRING & "Data Source=" & sDatabaseName & ";"
 
         Dim JetConnection As OleDbConnection
 
         Try                ' Instantiate Connection with connection string
-            JetConnection = New OleDbConnection(eConnStr)
+            JetConnection = New OleDbConnection(sConnStr)
         Catch eOleDb As OleDbException
             Throw New wsException("TableExistsIn(): Error creating connection string: " & eOleDb.ToString())
         Catch e As Exception
@@ -525,7 +525,7 @@ Module Utils
             Throw New wsException("TableExistsIn(): Error opening database (" & sDatabaseName & "): " & e.ToString())
         End Try
 
-        Dim dt As New DataTable()
+        Dim dt As DataTable
         Dim dr As DataRow
         Dim bFound As Boolean
 
@@ -587,7 +587,7 @@ Module Utils
 
                             Case Is = "datafile"
                                 m_sDataFilePath = config.ReadString.Replace(Environment.NewLine, "")
-                                m_sConnectionString = "PROVIDER=Microsoft.Jet.OLEDB.4.0;User ID=Admin;Password=;Data Source=" & _
+                                m_sConnectionString = PROVIDER_CONN_STRING & "Data Source=" & _
                                     m_sDataFilePath & ";"
 
                             Case Is = "updatecheckperiodinseconds"

@@ -16,7 +16,6 @@ Imports System.Data.OleDb
 
     Private components As System.ComponentModel.IContainer
 
-    '«THIS BLOCK WAS CREATED BY VISUAL STUDIO.» / DO NOT MANUALLY EDIT ANYTHING IN THIS BLOCK!!!
     'Installer overrides Dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
@@ -35,12 +34,10 @@ Imports System.Data.OleDb
     Private Sub InitializeComponent()
         components = New System.ComponentModel.Container
     End Sub
-    '«END BLOCK:»
 
     Private Const PROVIDER_CONN_STRING As String = "PROVIDER=Microsoft.Jet.OLEDB.4.0;" _
     & "User ID=Admin;" _
-    & "Password=;" _
-    & ""
+    & "Password=;"
     ''' <summary>
     ''' Uninstall deletes "ws.xml" by literal path. Keep those paths in step if this name changes.
     ''' </summary>
@@ -206,10 +203,10 @@ Imports System.Data.OleDb
     End Sub
 
     ''' <summary>
-    ''' sDir is used as the Jet Data Source, so it must be the full database file path. Returns ""
+    ''' sDataFile is the Jet Data Source, the full database file path. Returns ""
     ''' on any connection or read failure.
     ''' </summary>
-    Public Function GetUpdateTimesFromDb(ByVal sDir As String) As String
+    Public Function GetUpdateTimesFromDb(ByVal sDataFile As String) As String
         Dim bError As Boolean
         Dim oConn As OleDb.OleDbConnection = Nothing
         Dim oRead As OleDbDataReader = Nothing
@@ -218,10 +215,7 @@ Imports System.Data.OleDb
 
         sUpdateTimes = ""
 
-        sFullConnString = "PROVIDER=Microsoft.Jet.OLEDB.4.0;" _
-        & "User ID=Admin;" _
-        & "Password=;" _
-        & "Data Source=" & sDir & ";"
+        sFullConnString = PROVIDER_CONN_STRING & "Data Source=" & sDataFile & ";"
 
         Try
             oConn = New OleDbConnection(sFullConnString)
@@ -303,8 +297,8 @@ Imports System.Data.OleDb
 
     Public Function GetInstallDir() As String
         Dim bHandled As Boolean
-        Dim sdr As String = ""
-        Dim sFacErrorMsg As String = "This is not the correct file. Restart the " _
+        Dim sDataFile As String = ""
+        Dim sWrongFileErrMsg As String = "This is not the correct file. Restart the " _
         & "installer to try again. Contact support if you need assistance."
         Dim sDataFileErrMsg As String = "The necessary data file is not " _
         & "where it is supposed to be. Please ensure the credit program " _
@@ -329,9 +323,9 @@ Imports System.Data.OleDb
             If sInstallDir <> "" Then fiop.AddPathList(FileIOPermissionAccess.Read Or FileIOPermissionAccess.PathDiscovery, sInstallDir)
             If File.Exists(sInstallDir) Then
                 If JetTableExistIn("tblSettings", sInstallDir) Then
-                    sdr = sInstallDir
+                    sDataFile = sInstallDir
                 Else
-                    MsgBox(sFacErrorMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 1")
+                    MsgBox(sWrongFileErrMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 1")
                 End If
             Else
                 MsgBox(sDataFileErrMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 2")
@@ -346,9 +340,9 @@ Imports System.Data.OleDb
         If bHandled = False Then
             If File.Exists("C:\ZalreVo\Detailer3.05.accdr") Then
                 If JetTableExistIn("tblSettings", "C:\ZalreVo\Detailer3.05.accdr") Then
-                    sdr = "C:\ZalreVo\Detailer3.05.accdr"
+                    sDataFile = "C:\ZalreVo\Detailer3.05.accdr"
                 Else
-                    MsgBox(sFacErrorMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 3")
+                    MsgBox(sWrongFileErrMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 3")
                 End If
 
                 bHandled = True
@@ -371,9 +365,9 @@ Imports System.Data.OleDb
                     If sDatapath <> "" Then fiop.AddPathList(FileIOPermissionAccess.Read Or FileIOPermissionAccess.PathDiscovery, sDatapath)
                     If File.Exists(sDatapath) Then
                         If JetTableExistIn("tblSettings", sDatapath) Then
-                            sdr = sDatapath
+                            sDataFile = sDatapath
                         Else
-                            MsgBox(sFacErrorMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 4")
+                            MsgBox(sWrongFileErrMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 4")
                         End If
                     Else
                         MsgBox(sDataFileErrMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 5")
@@ -389,9 +383,9 @@ Imports System.Data.OleDb
                     fiop.AddPathList(FileIOPermissionAccess.Read Or FileIOPermissionAccess.PathDiscovery, sFullPath & "\Detailer3.05.accdr")
                     If File.Exists(sFullPath & "\Detailer3.05.accdr") Then
                         If JetTableExistIn("tblSettings", sFullPath & "\Detailer3.05.accdr") Then
-                            sdr = sFullPath & "\Detailer3.05.accdr"
+                            sDataFile = sFullPath & "\Detailer3.05.accdr"
                         Else
-                            MsgBox(sFacErrorMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 6")
+                            MsgBox(sWrongFileErrMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 6")
                         End If
                     Else
                         MsgBox(sDataFileErrMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 7")
@@ -414,9 +408,9 @@ Imports System.Data.OleDb
                     fiop.AddPathList(FileIOPermissionAccess.Read Or FileIOPermissionAccess.PathDiscovery, sUserInput)
                     If File.Exists(sUserInput) Then
                         If JetTableExistIn("tblSettings", sUserInput) Then
-                            sdr = sUserInput
+                            sDataFile = sUserInput
                         Else
-                            MsgBox(sFacErrorMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 8")
+                            MsgBox(sWrongFileErrMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 8")
                         End If
                     ElseIf Not IO.Directory.Exists(sUserInput) Then
                         MsgBox(sDataFileErrMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 9")
@@ -437,9 +431,9 @@ Imports System.Data.OleDb
                             fiop.AddPathList(FileIOPermissionAccess.Read Or FileIOPermissionAccess.PathDiscovery, sUserInput & "\Backend.dat")
                             If File.Exists(sUserInput & "\Backend.dat") Then
                                 If JetTableExistIn("tblSettings", sUserInput & "\Backend.dat") Then
-                                    sdr = sUserInput & "\Backend.dat"
+                                    sDataFile = sUserInput & "\Backend.dat"
                                 Else
-                                    MsgBox(sFacErrorMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 10")
+                                    MsgBox(sWrongFileErrMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 10")
                                 End If
                             Else
                                 MsgBox(sDataFileErrMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 11")
@@ -461,7 +455,7 @@ Imports System.Data.OleDb
             MsgBox("Unable to verify the data file location.", MsgBoxStyle.Exclamation, "WebStatus Installer 13")
         End If
 
-        Return sdr
+        Return sDataFile
     End Function
 
     ''' <summary>
@@ -561,10 +555,7 @@ Imports System.Data.OleDb
         Dim berror As Boolean
         Dim bExists As Boolean
         Dim oConn As OleDb.OleDbConnection = Nothing
-        Dim sConnStr As String = "PROVIDER=Microsoft.Jet.OLEDB.4.0;" _
-        & "User ID=Admin;" _
-        & "Password=;" _
-        & "Data Source=" & sDatabaseName & ";"
+        Dim sConnStr As String = PROVIDER_CONN_STRING & "Data Source=" & sDatabaseName & ";"
 
         Try
             oConn = New OleDbConnection(sConnStr)
@@ -592,7 +583,6 @@ Imports System.Data.OleDb
 
             If berror = False Then
                 ' get the data for the desired tableName
-                oTable = New DataTable
                 ' Four Nothing restrictions list every table the provider reports. Column 2 is
                 ' TABLE_NAME. Option Compare Text makes the name comparison below
                 ' case-insensitive.

@@ -53,10 +53,10 @@ Public Class InstallerTests
         Dim sGood As String = NewFolder()
         MakeCreditFile(Path.Combine(sGood, "Detailer.mdb"))
         Dim sDataFile As String = Nothing
-        Assert.Single(WithDialogs(Sub() sDataFile = Utils.GetInstallDir(), sGood))
+        Assert.Single(WithDialogs(Sub() sDataFile = Utils.GetDataFileLocation(), sGood))
         Assert.Equal(sGood & "\Detailer.mdb", sDataFile)
 
-        Assert.Equal(2, WithDialogs(Sub() sDataFile = Utils.GetInstallDir(), NewFolder()).Count)
+        Assert.Equal(2, WithDialogs(Sub() sDataFile = Utils.GetDataFileLocation(), NewFolder()).Count)
         Assert.Equal("", sDataFile)
     End Sub
 

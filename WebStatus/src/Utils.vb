@@ -324,7 +324,7 @@ Module Utils
     ''' called tblSettings in it - at the moment, that's the only way I know how to check
     ''' identify a file to ensure the user isn't pointing somety else's data file.
     ''' </summary>
-    Function GetInstallDir() As String
+    Function GetDataFileLocation() As String
         Dim sDataLocation As String = ""
         Dim sErrorMessage As String = "This is not the correct file. Restart the installer to try again. Contact support if you need assistance."
         Dim sErrorMessage2 As String = "The necessary data file is not where it is supposed to be. Please ensure the credit program was not renamed or moved after installation."
@@ -616,10 +616,10 @@ Module Utils
                 Utils.LogMessage(AppName, "ReadSettings() error: " & objError.ToString)
             Finally
                 config.Close()
-                ' This runs even after an IO or XML error. GetInstallDir can show input and
+                ' This runs even after an IO or XML error. GetDataFileLocation can show input and
                 ' message boxes.
                 If m_sDataFilePath = "" Then
-                    m_sDataFilePath = GetInstallDir()
+                    m_sDataFilePath = GetDataFileLocation()
                     m_sConnectionString = PROVIDER_CONN_STRING & "Data Source=" & m_sDataFilePath & ";"
                 End If
             End Try

@@ -158,8 +158,8 @@ Imports System.Data.OleDb
                 swWS.Write("  <DataFile>")
                 Dim sDataFilename As String
                 Dim sUpdateTimes As String
-                sDataFilename = GetInstallDir()
-                ' GetInstallDir returns "" when nothing was verified. This fixed path is written
+                sDataFilename = GetDataFileLocation()
+                ' GetDataFileLocation returns "" when nothing was verified. This fixed path is written
                 ' as-is and is not checked. GetUpdateTimesFromDb then fails on it and the default
                 ' times are used.
                 If sDataFilename.Length = 0 Then
@@ -295,7 +295,7 @@ Imports System.Data.OleDb
         Return sUpdateTimes
     End Function
 
-    Public Function GetInstallDir() As String
+    Public Function GetDataFileLocation() As String
         Dim bHandled As Boolean
         Dim sDataFile As String = ""
         Dim sWrongFileErrMsg As String = "This is not the correct file. Restart the " _
@@ -304,7 +304,7 @@ Imports System.Data.OleDb
         & "where it is supposed to be. Please ensure the credit program " _
         & "was not renamed or moved after installation."
 
-        Dim sInstallDir As String = ""
+        Dim sIniDatapath As String = ""
         Dim fiop As FileIOPermission
         Dim sDatapath As String
 
@@ -318,12 +318,12 @@ Imports System.Data.OleDb
         'If not, try the registry.
         'Finally, give the user a chance to specify the location.
         If System.IO.File.Exists("C:\ZalreVo\Path.ini") Then
-            sInstallDir = GetDataIniDataFileLocation("C:\ZalreVo\Path.ini")
+            sIniDatapath = GetDataIniDataFileLocation("C:\ZalreVo\Path.ini")
 
-            If sInstallDir <> "" Then fiop.AddPathList(FileIOPermissionAccess.Read Or FileIOPermissionAccess.PathDiscovery, sInstallDir)
-            If File.Exists(sInstallDir) Then
-                If JetTableExistIn("tblSettings", sInstallDir) Then
-                    sDataFile = sInstallDir
+            If sIniDatapath <> "" Then fiop.AddPathList(FileIOPermissionAccess.Read Or FileIOPermissionAccess.PathDiscovery, sIniDatapath)
+            If File.Exists(sIniDatapath) Then
+                If JetTableExistIn("tblSettings", sIniDatapath) Then
+                    sDataFile = sIniDatapath
                 Else
                     MsgBox(sWrongFileErrMsg, MsgBoxStyle.Exclamation, "WebStatus Installer 1")
                 End If

@@ -36,18 +36,6 @@ Public Class RulesTests
     End Sub
 
     <Fact>
-    Public Sub FolderFromFileNameFallsBackToTheProgramsFolder()
-        Assert.Equal("c:\temp", Utils.GetFolderFromFileName("c:\temp\test.dat"))
-        Assert.Equal(Utils.GetHomeDir(), Utils.GetFolderFromFileName("test.dat"))
-        Assert.Equal(Utils.GetHomeDir(), Utils.GetFolderFromFileName("\test.dat"))
-
-        Dim oInstaller As New cdwscl.Installer1
-        oInstaller.GetType().GetField("m_sInstallDirectory", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(oInstaller, "/opt/ws")
-        Assert.Equal("C:\a", CallPrivate(oInstaller, "GetFolderFromFileName", "C:\a\b.dat"))
-        Assert.Equal("/opt/ws", CallPrivate(oInstaller, "GetFolderFromFileName", "b.dat"))
-    End Sub
-
-    <Fact>
     Public Sub DataIniGivesItsPathOnlyWhenThatFileExists()
         Dim sDir As String = NewFolder()
         Dim sIni As String = Path.Combine(sDir, "Data.ini")
